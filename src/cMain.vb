@@ -267,9 +267,9 @@ Public Class cMain
 
                         Dim comparestr As String = "AEND_ATT_" & acAttRef.Tag
                         If fieldnames.ContainsKey(comparestr) Then
-                            ' A tag already in the column list is skipped, so the first attribute
-                            ' with a given tag supplies the value.
-                            If InStr(SQLHead, comparestr) < 1 Then
+                            ' The trailing comma means only an exact column name counts as already
+                            ' added, so the first attribute with a given tag supplies the value.
+                            If InStr(SQLHead, comparestr & ",") < 1 Then
                                 SQLHead = SQLHead & " " & comparestr & ", "
                                 SQLValues = SQLValues & " '" & SqlStr(Trim(acAttRef.TextString)) & "', "
                             End If
