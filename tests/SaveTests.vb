@@ -78,11 +78,6 @@ Public Class SaveTests
         Dim doc = Start(Drawing)
         doc.Database.Save("PUBLISH")
         Assert.Equal(0, Query(dbFile, "SELECT * FROM T_DWG").Rows.Count)
-
-        Dim second = Now.Second
-        Do While Now.Second = second
-            Threading.Thread.Sleep(10)
-        Loop
         doc.Database.Save("QSAVE")
         doc.Database.Save("QSAVE")
         Open(Drawing).Database.Save("QSAVE")
@@ -95,17 +90,11 @@ Public Class SaveTests
         Dim dbFile = NewDatabase("DROP TABLE T_AEND;")
         Configure(dbFile)
         Dim doc = Start(Drawing)
-        Dim shown As New StringWriter, console = System.Console.Out
-        System.Console.SetOut(shown)
-        Try
-            doc.Database.Save("QSAVE")
-        Finally
-            System.Console.SetOut(console)
-        End Try
+        Dim output = Shown(Sub() doc.Database.Save("QSAVE"))
 
         Assert.Equal(1, Query(dbFile, "SELECT * FROM T_DWG").Rows.Count)
         Assert.Equal(1, Query(dbFile, "SELECT * FROM T_SCHK").Rows.Count)
-        Assert.Single(shown.ToString.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries), Function(l) l.Contains("Save_AenderungTable"))
+        Assert.Single(output.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries), Function(l) l.Contains("Save_AenderungTable"))
         Assert.Contains("Fehler beim schreiben der Änderungstabelle", File.ReadAllText(LogFile))
     End Sub
 End Class
