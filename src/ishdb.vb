@@ -153,7 +153,7 @@ Public Class ishdb
     End Sub
 
     Public Function GetMDBConnstr(mdbName As String) As String
-        GetMDBConnstr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mdbName & ";Jet OLEDB:Database"
+        GetMDBConnstr = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mdbName
 
     End Function
 

@@ -1,0 +1,96 @@
+Imports System.IO
+Imports System.Reflection
+Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
+Imports Xunit
+
+''' <summary>Jobs 1, 7, 8, 10 and 11: load, the two commands, unload and the database helper.</summary>
+Public Class CommandTests
+    Private ReadOnly Drawing As String() = {"LAYOUT;Blatt1", "INSERT;Blatt1;AENDERUNG;REV=A"}
+
+    ''' <summary>
+    ''' Runs ATTSAVEDBCONF while a timer on the dialog's message loop types into the dialog and clicks
+    ''' Speichern, and closes each message box; gives the texts of those message boxes.
+    ''' </summary>
+    Private Function RunConfigDialog(connectionString As String) As List(Of String)
+        RunConfigDialog = New List(Of String)
+        Dim boxes = RunConfigDialog
+        Using timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each form In Application.OpenForms.Cast(Of Form).ToList()
+                        If TypeOf form Is FConfig Then
+                            form.Controls("txt_Connectionstring").Text = connectionString
+                            form.Controls("txt_Aenderungsblock").Text = "AEND*"
+                            form.Controls("txt_Schriftkopfblock").Text = "SCHRIFTKOPF"
+                            DirectCast(form.Controls("cmdSave"), Button).PerformClick()
+                        Else
+                            boxes.Add(form.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form))
+                            form.Close()
+                        End If
+                    Next
+                End Sub
+            timer.Start()
+            Addin.AttSaveDBConfig()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ConfigDialogPersistsWhatWasTypedAndTheNextSaveUsesIt()
+        Configure(NewDatabase())
+        Settings.us_Aenderungsblock = ""
+        Dim doc = Start(Drawing)
+        Dim dbFile = NewDatabase()
+
+        Assert.Empty(RunConfigDialog("Provider=SQLOLEDB;Data Source=" & dbFile))
+        Settings.Reload()
+        Assert.Equal({"Provider=SQLOLEDB;Data Source=" & dbFile, "AEND*", "SCHRIFTKOPF"}, {Settings.us_Connectionstring, Settings.us_Aenderungsblock, Settings.us_Schriftblockname})
+        doc.Database.Save("QSAVE")
+        Assert.Equal(1, Query(dbFile, "SELECT * FROM T_AEND").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigDialogReportsABadConnectionString()
+        Configure(NewDatabase())
+        Start(Drawing)
+        Assert.StartsWith("Connectionstring nicht korrekt", Assert.Single(RunConfigDialog("Provider=SQLOLEDB;Data Source=" & Path.GetTempPath() & "missing.db")))
+    End Sub
+
+    <Fact>
+    Public Sub ReloadConnectsWithTheCurrentSettings()
+        Configure(NewDatabase())
+        Dim doc = Start(Drawing)
+        Dim dbFile = NewDatabase()
+        Configure(dbFile)
+        Addin.AttSaveDBload()
+        doc.Database.Save("QSAVE")
+        Assert.Equal(1, Query(dbFile, "SELECT * FROM T_DWG").Rows.Count)
+        Assert.Equal(1, Query(dbFile, "SELECT * FROM T_AEND").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub LoadWithABadConnectionStringGoesOnAndTheFirstSaveReportsIt()
+        Configure("")
+        Dim logStart = If(File.Exists(LogFile), File.ReadAllText(LogFile).Length, 0)
+        Dim doc = Start(Drawing)
+        Assert.Matches("Start Load\s+End Load", File.ReadAllText(LogFile).Substring(logStart))
+        Assert.Contains("RunNonQuery", Shown(Sub() doc.Database.Save("QSAVE")))
+        Addin.Terminate()
+    End Sub
+
+    <Fact>
+    Public Sub IshdbGivesNothingOrTheErrorTextOnFailureAndGivesUpAfterItsTries()
+        Dim dbFile = NewDatabase()
+        Configure(dbFile)
+        Start(Drawing)
+        Dim db As New ishdb(Settings.us_Connectionstring)
+        Assert.Null(db.RunQuery(" "))
+        Assert.Null(db.RunQuery("SELECT * FROM T_MISSING"))
+        Assert.Equal(10, db.RunQuery("SELECT TOP(1) * FROM T_AEND").Columns.Count)
+        Dim lastErr = MessagesLastID(MsgTypes.Err)
+        db.RunNonQuery("INSERT INTO T_MISSING VALUES (1)")
+        Assert.Equal(lastErr + 1, MessagesLastID(MsgTypes.Err))
+        Assert.Equal("", db.TestConnection())
+        Assert.Equal("", New ishdb(db.GetMDBConnstr(dbFile)).TestConnection())
+        Assert.NotEqual("", New ishdb("").TestConnection())
+    End Sub
+End Class
