@@ -8,23 +8,27 @@ Public Class CommandTests
     Private ReadOnly Drawing As String() = {"LAYOUT;Blatt1", "INSERT;Blatt1;AENDERUNG;REV=A"}
 
     ''' <summary>
-    ''' Runs ATTSAVEDBCONF while a timer on the dialog's message loop types into the dialog and clicks
-    ''' Speichern, and closes each message box; gives the texts of those message boxes.
+    ''' Runs ATTSAVEDBCONF while a timer on the dialog's message loop reads what the dialog shows, types
+    ''' into it, clears "T_DWG schreiben" and clicks Speichern, and closes each message box. Gives what
+    ''' the dialog showed, then the texts of the message boxes.
     ''' </summary>
     Private Function RunConfigDialog(connectionString As String) As List(Of String)
         RunConfigDialog = New List(Of String)
-        Dim boxes = RunConfigDialog
+        Dim seen = RunConfigDialog
         Using timer As New Timer With {.Interval = 200}
             AddHandler timer.Tick,
                 Sub()
-                    For Each form In Application.OpenForms.Cast(Of Form).ToList()
+                    For Each form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible).ToList()
                         If TypeOf form Is FConfig Then
+                            Dim saveTDwg = DirectCast(form.Controls("chk_SaveTDwg"), CheckBox)
+                            seen.Add(String.Join("|", form.Text, form.Controls("txt_Connectionstring").Text, form.Controls("txt_Aenderungsblock").Text, form.Controls("txt_Schriftkopfblock").Text, saveTDwg.Checked))
                             form.Controls("txt_Connectionstring").Text = connectionString
                             form.Controls("txt_Aenderungsblock").Text = "AEND*"
                             form.Controls("txt_Schriftkopfblock").Text = "SCHRIFTKOPF"
+                            saveTDwg.Checked = False
                             DirectCast(form.Controls("cmdSave"), Button).PerformClick()
                         Else
-                            boxes.Add(form.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form))
+                            seen.Add(form.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form))
                             form.Close()
                         End If
                     Next
@@ -35,16 +39,18 @@ Public Class CommandTests
     End Function
 
     <Fact>
-    Public Sub ConfigDialogPersistsWhatWasTypedAndTheNextSaveUsesIt()
-        Configure(NewDatabase())
-        Settings.us_Aenderungsblock = ""
+    Public Sub ConfigDialogShowsAndPersistsTheSettingsAndTheNextSaveUsesThem()
+        Dim oldDb = NewDatabase()
+        Configure(oldDb)
+        Settings.us_Aenderungsblock = "ALT"
         Dim doc = Start(Drawing)
         Dim dbFile = NewDatabase()
 
-        Assert.Empty(RunConfigDialog("Provider=SQLOLEDB;Data Source=" & dbFile))
+        Assert.Equal({"Konfiguration|Provider=SQLOLEDB;Data Source=" & oldDb & "|ALT|SCHRIFTKOPF|True"}, RunConfigDialog("Provider=SQLOLEDB;Data Source=" & dbFile))
         Settings.Reload()
-        Assert.Equal({"Provider=SQLOLEDB;Data Source=" & dbFile, "AEND*", "SCHRIFTKOPF"}, {Settings.us_Connectionstring, Settings.us_Aenderungsblock, Settings.us_Schriftblockname})
+        Assert.Equal({"Provider=SQLOLEDB;Data Source=" & dbFile, "AEND*", "SCHRIFTKOPF", "False"}, {Settings.us_Connectionstring, Settings.us_Aenderungsblock, Settings.us_Schriftblockname, Settings.us_SaveTDwg.ToString})
         doc.Database.Save("QSAVE")
+        Assert.Equal(0, Query(dbFile, "SELECT * FROM T_DWG").Rows.Count)
         Assert.Equal(1, Query(dbFile, "SELECT * FROM T_AEND").Rows.Count)
     End Sub
 
@@ -52,7 +58,9 @@ Public Class CommandTests
     Public Sub ConfigDialogReportsABadConnectionString()
         Configure(NewDatabase())
         Start(Drawing)
-        Assert.StartsWith("Connectionstring nicht korrekt", Assert.Single(RunConfigDialog("Provider=SQLOLEDB;Data Source=" & Path.GetTempPath() & "missing.db")))
+        Dim seen = RunConfigDialog("Provider=SQLOLEDB;Data Source=" & Path.GetTempPath() & "missing.db")
+        Assert.Equal(2, seen.Count)
+        Assert.StartsWith("Connectionstring nicht korrekt", seen(1))
     End Sub
 
     <Fact>
