@@ -25,11 +25,11 @@ Module TestHost
         End Using
     End Function
 
-    Sub Configure(dbFile As String, Optional saveTDwg As Boolean = True)
+    Sub Configure(dbFile As String)
         Settings.us_Connectionstring = "Provider=SQLOLEDB;Data Source=" & dbFile
         Settings.us_Aenderungsblock = "AEND*"
         Settings.us_Schriftblockname = "SCHRIFTKOPF"
-        Settings.us_SaveTDwg = saveTDwg
+        Settings.us_SaveTDwg = True
     End Sub
 
     ''' <summary>
