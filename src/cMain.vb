@@ -75,9 +75,11 @@ Public Class cMain
     Public Sub AttSaveDBload()
         Try
             log("Start Load")
+            If Not db Is Nothing Then db.CloseConnection()
             db = New ishdb(My.Settings.us_Connectionstring)
             db.OpenConnection()
             Dim adoc As Document = Core.Application.DocumentManager.MdiActiveDocument
+            RemoveHandler Core.Application.DocumentManager.DocumentActivated, AddressOf DocChanged
             AddHandler Core.Application.DocumentManager.DocumentActivated, AddressOf DocChanged
             If Not adoc Is Nothing Then
                 RemoveHandler adoc.Database.SaveComplete, AddressOf DocSaved
@@ -122,17 +124,21 @@ Public Class cMain
                 LastSave = Now.ToString("yyyyMMddHHmmss")
                 log("Saved - " & LastSave)
                 ' Reconnects when the connection is missing or dropped. OpenConnection reports
-                ' failure by returning False, not by throwing.
+                ' failure by returning False, not by throwing; then db is cleared and the save is
+                ' logged as not connected.
                 If db Is Nothing OrElse (db.state <> Data.ConnectionState.Open) Then
                     db = New ishdb(My.Settings.us_Connectionstring)
-                    db.OpenConnection()
-                    log("DB-Connected")
+                    If db.OpenConnection() Then
+                        log("DB-Connected")
+                    Else
+                        db = Nothing
+                    End If
                 End If
                 Dim ta As Transaction = Nothing
                 Dim doclock As DocumentLock = Nothing
                 Try
                     If Not db Is Nothing Then
-                        Dim acaddoc As Document = Core.Application.DocumentManager.MdiActiveDocument
+                        Dim acaddoc As Document = Core.Application.DocumentManager.GetDocument(sender)
                         ta = acaddoc.Database.TransactionManager.StartTransaction()
                         ' The lock is needed to open the layer table for write from an event
                         ' handler outside a command.

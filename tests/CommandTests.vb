@@ -76,12 +76,11 @@ Public Class CommandTests
     End Sub
 
     <Fact>
-    Public Sub LoadWithABadConnectionStringGoesOnAndTheFirstSaveReportsIt()
+    Public Sub LoadWithABadConnectionStringGoesOnAndTheFirstSaveLogsItAsNotConnected()
         Configure("")
         Dim logStart = If(File.Exists(LogFile), File.ReadAllText(LogFile).Length, 0)
-        Dim doc = Start(Drawing)
-        Assert.Matches("Start Load\s+End Load", File.ReadAllText(LogFile).Substring(logStart))
-        Assert.Contains("RunNonQuery", Shown(Sub() doc.Database.Save("QSAVE")))
+        Start(Drawing).Database.Save("QSAVE")
+        Assert.Matches("Start Load\s+End Load\s+Saved - \d{14}\s+DB nicht verbunden", File.ReadAllText(LogFile).Substring(logStart))
         Addin.Terminate()
     End Sub
 

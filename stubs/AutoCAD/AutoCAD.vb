@@ -40,6 +40,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Public Class DocumentCollection
         Public Event DocumentActivated(sender As Object, e As DocumentCollectionEventArgs)
         Private active As Document
+        Private ReadOnly opened As New List(Of Document)
 
         ''' <summary>Setting it activates that drawing.</summary>
         Public Property MdiActiveDocument As Document
@@ -56,7 +57,13 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Function Open(fileName As String) As Document
             Open = New Document(Path.GetFullPath(fileName))
             Open.Database.ReadDwgFile(fileName)
+            opened.Add(Open)
             MdiActiveDocument = Open
+        End Function
+
+        ''' <summary>The open drawing whose database this is.</summary>
+        Public Function GetDocument(db As DatabaseServices.Database) As Document
+            Return opened.Find(Function(d) d.Database Is db)
         End Function
     End Class
 
