@@ -114,7 +114,7 @@ Public Class cMain
     Public Sub DocSaved(sender As Object, e As DatabaseIOEventArgs)
         ' Taken before any work so that the check at the end shows only errors raised during this
         ' save.
-        Dim MessageCount As Integer = CInt(MessagesLastID((MsgTypes.Debug Or MsgTypes.Err)))
+        Dim MessageCount As Integer = MessagesLastID(MsgTypes.Debug Or MsgTypes.Err)
 
         ' Saves triggered inside the PUBLISH command are not logged.
         If Not Core.Application.GetSystemVariable("CMDNAMES").ToString.ToUpper = "PUBLISH" Then
@@ -239,20 +239,16 @@ Public Class cMain
             Next
 
             If Not objIdsaendblock Is Nothing AndAlso objIdsaendblock.Count > 0 Then
-                For Each objIdsaendbl_ In objIdsaendblock
-                    Dim objIdsaendbl As ObjectId = objIdsaendbl_
+                For Each objIdsaendbl As ObjectId In objIdsaendblock
 
                     Dim insert As BlockReference = ta.GetObject(objIdsaendbl, OpenMode.ForRead)
-                    Dim SQLHead As String = ""
+                    Dim SQLHead As String = "AEND_Name, AEND_FullFileName, AEND_Layout, AEND_LayoutNum, AEND_BlName, AEND_FUNC, AEND_USER, AEND_COMP, AEND_DATETIME, "
                     Dim SQLValues As String = ""
-
-                    SQLHead = "AEND_Name, AEND_FullFileName, AEND_Layout, AEND_LayoutNum, AEND_BlName, AEND_FUNC, AEND_USER, AEND_COMP, AEND_DATETIME, "
-                    SQLValues = ""
                     SQLValues &= " '" & SqlStr(Path.GetFileName(acaddoc.Name)) & "',"
                     SQLValues &= " '" & SqlStr(acaddoc.Name) & "',"
                     ' A block in a layout is owned by that layout's block table record, and its
                     ' LayoutId gives the tab name and tab order.
-                    Dim btr As BlockTableRecord = DirectCast(ta.GetObject(DirectCast(insert, BlockReference).OwnerId, OpenMode.ForRead), BlockTableRecord)
+                    Dim btr As BlockTableRecord = DirectCast(ta.GetObject(insert.OwnerId, OpenMode.ForRead), BlockTableRecord)
 
                     Dim myLayout As Layout = ta.GetObject(btr.LayoutId, OpenMode.ForRead)
                     SQLValues &= " '" & SqlStr(myLayout.LayoutName) & "',"
@@ -265,10 +261,8 @@ Public Class cMain
                     SQLValues &= " '" & SqlStr(savetime) & "',"
 
                     'Das hinzufügen der Attribute
-                    Dim atClt As AttributeCollection = DirectCast(insert, BlockReference).AttributeCollection
-                    For Each atId_ In atClt
-                        Dim atId As ObjectId
-                        atId = atId_
+                    Dim atClt As AttributeCollection = insert.AttributeCollection
+                    For Each atId As ObjectId In atClt
                         Dim acAttRef As AttributeReference = ta.GetObject(atId, OpenMode.ForRead)
 
                         Dim comparestr As String = "AEND_ATT_" & acAttRef.Tag
@@ -320,18 +314,14 @@ Public Class cMain
             Next
 
             If Not objIdsaendblock Is Nothing AndAlso objIdsaendblock.Count > 0 Then
-                For Each objIdsaendbl_ In objIdsaendblock
-                    Dim objIdsaendbl As ObjectId = objIdsaendbl_
+                For Each objIdsaendbl As ObjectId In objIdsaendblock
                     Dim insert As BlockReference = ta.GetObject(objIdsaendbl, OpenMode.ForRead)
-                    Dim SQLHead As String = ""
+                    Dim SQLHead As String = "SCHK_Name, SCHK_FullFileName, SCHK_Layout, SCHK_LayoutNum, SCHK_BlName, SCHK_FUNC, SCHK_USER, SCHK_COMP, SCHK_DATETIME, "
                     Dim SQLValues As String = ""
-
-                    SQLHead = "SCHK_Name, SCHK_FullFileName, SCHK_Layout, SCHK_LayoutNum, SCHK_BlName, SCHK_FUNC, SCHK_USER, SCHK_COMP, SCHK_DATETIME, "
-                    SQLValues = ""
                     SQLValues &= " '" & SqlStr(Path.GetFileName(acaddoc.Name)) & "',"
                     SQLValues &= " '" & SqlStr(acaddoc.Name) & "',"
 
-                    Dim btr As BlockTableRecord = DirectCast(ta.GetObject(DirectCast(insert, BlockReference).OwnerId, OpenMode.ForRead), BlockTableRecord)
+                    Dim btr As BlockTableRecord = DirectCast(ta.GetObject(insert.OwnerId, OpenMode.ForRead), BlockTableRecord)
 
                     Dim myLayout As Layout = ta.GetObject(btr.LayoutId, OpenMode.ForRead)
                     SQLValues &= " '" & SqlStr(myLayout.LayoutName) & "',"
@@ -344,10 +334,8 @@ Public Class cMain
                     SQLValues &= " '" & SqlStr(savetime) & "',"
                     'Das hinzufügen der Attribute
 
-                    Dim atClt As AttributeCollection = DirectCast(insert, BlockReference).AttributeCollection
-                    For Each atId_ In atClt
-                        Dim atId As ObjectId
-                        atId = atId_
+                    Dim atClt As AttributeCollection = insert.AttributeCollection
+                    For Each atId As ObjectId In atClt
                         Dim acAttRef As AttributeReference = ta.GetObject(atId, OpenMode.ForRead)
 
                         Dim comparestr As String = "SCHK_ATT_" & acAttRef.Tag
