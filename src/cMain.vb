@@ -306,16 +306,16 @@ Public Class cMain
     ''' </summary>
     Public Sub Save_SchriftkopfTable(ta As Transaction, db As ishdb, acaddoc As Document, Optional ActionStr As String = "", Optional savetime As String = "")
         Try
-            Dim objIdsaendblock As ObjectIdCollection = getDBObjIDCol_ByBlockNamesLayoutsOnly(acaddoc, My.Settings.us_Schriftblockname, "*")
+            Dim objIdsschkblock As ObjectIdCollection = getDBObjIDCol_ByBlockNamesLayoutsOnly(acaddoc, My.Settings.us_Schriftblockname, "*")
             Dim dtexamp As DataTable = db.RunQuery("SELECT TOP(1) * from T_SCHK")
             Dim fieldnames As New Specialized.StringDictionary
             For Each col As DataColumn In dtexamp.Columns
                 fieldnames.Add(col.ColumnName, col.ColumnName)
             Next
 
-            If Not objIdsaendblock Is Nothing AndAlso objIdsaendblock.Count > 0 Then
-                For Each objIdsaendbl As ObjectId In objIdsaendblock
-                    Dim insert As BlockReference = ta.GetObject(objIdsaendbl, OpenMode.ForRead)
+            If Not objIdsschkblock Is Nothing AndAlso objIdsschkblock.Count > 0 Then
+                For Each objIdsschkbl As ObjectId In objIdsschkblock
+                    Dim insert As BlockReference = ta.GetObject(objIdsschkbl, OpenMode.ForRead)
                     Dim SQLHead As String = "SCHK_Name, SCHK_FullFileName, SCHK_Layout, SCHK_LayoutNum, SCHK_BlName, SCHK_FUNC, SCHK_USER, SCHK_COMP, SCHK_DATETIME, "
                     Dim SQLValues As String = ""
                     SQLValues &= " '" & SqlStr(Path.GetFileName(acaddoc.Name)) & "',"
@@ -342,7 +342,7 @@ Public Class cMain
                         If fieldnames.ContainsKey(comparestr) Then
                             ' The trailing comma means only an exact column name counts as already
                             ' added.
-                            If InStr(SQLHead, "SCHK_ATT_" & acAttRef.Tag & ",") < 1 Then
+                            If InStr(SQLHead, comparestr & ",") < 1 Then
                                 SQLHead = SQLHead & " " & comparestr & ", "
                                 SQLValues = SQLValues & " '" & SqlStr(Trim(acAttRef.TextString)) & "', "
                             End If
