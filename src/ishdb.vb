@@ -19,8 +19,8 @@ Public Class ishdb
                 If SQL.Trim.Length > 0 Then
                     Dim tmpcommand As New OleDbCommand(SQL, pConnection)
                     Dim datatable As New DataTable
-                    Dim sqlDANotz As New OleDbDataAdapter(tmpcommand)
-                    sqlDANotz.Fill(datatable)
+                    Dim sqlDA As New OleDbDataAdapter(tmpcommand)
+                    sqlDA.Fill(datatable)
                     RunQuery = datatable
                 Else
                     RunQuery = Nothing
@@ -44,8 +44,8 @@ Public Class ishdb
                 If SQL.Trim.Length > 0 Then
                     Dim tmpcommand As New OleDbCommand(SQL, pConnection)
                     Dim datatable As New DataTable
-                    Dim sqlDANotz As New OleDbDataAdapter(tmpcommand)
-                    sqlDANotz.Fill(datatable)
+                    Dim sqlDA As New OleDbDataAdapter(tmpcommand)
+                    sqlDA.Fill(datatable)
                     RunQueryNonDebug = datatable
                 Else
                     RunQueryNonDebug = Nothing
