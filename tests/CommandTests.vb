@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 Imports Xunit
 
-''' <summary>Jobs 1, 7, 8, 10 and 11: load, the two commands, unload and the database helper.</summary>
+''' <summary>Load, the two commands, unload and the database helper.</summary>
 Public Class CommandTests
     Private ReadOnly Drawing As String() = {"LAYOUT;Blatt1", "INSERT;Blatt1;AENDERUNG;REV=A"}
 

@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Xunit
 
-''' <summary>Jobs 2 to 6 and 9: what a save of the active drawing writes.</summary>
+''' <summary>What a save of the active drawing writes.</summary>
 Public Class SaveTests
     Private ReadOnly Drawing As String() = {
         "LAYER;Rahmen;LOCKED", "LAYER;Text",
